@@ -18,7 +18,7 @@ Public Class CapabilitiesCommand
             If (pLine.Contains("IDLE")) Then
                 m_CanIdle = True
             Else
-                System.Diagnostics.Trace.WriteLine("Very interessting. No *IDLE* CAPABILITY in server response. Please check server answer line:" + ControlChars.LineFeed + pLine)
+                System.Diagnostics.Trace.WriteLine("Very interessting. No *IDLE* CAPABILITY in server response. Please check server answer line:" + ControlChars.Lf + pLine)
             End If
         End If
 
@@ -39,7 +39,7 @@ Public Class CapabilitiesCommand
             Dim selectCmd As New SelectInboxCommand(m_Client)
             m_Client.CmdQueue.Enqueue(selectCmd)
         Else
-            Throw New Exception("The server doesn't support IMAP IDLE in CAPABILITY command ? Please check this line: " + ControlChars.LineFeed + pLine)
+            Throw New Exception("The server doesn't support IMAP IDLE in CAPABILITY command ? Please check this line: " + ControlChars.Lf + pLine)
         End If
 
         Return MyBase.ProcessOK(pLine)
