@@ -353,16 +353,16 @@ Module Module1
                 If m_Client Is Nothing Then Exit Sub
                 Try
                     If m_NS Is Nothing Then m_NS = m_Client.GetStream()
-                    Trace.WriteLine("m_Client.GetStream.m_NS= " & m_NS.ToString)
+                    Trace.WriteLine("DSDS m_Client.GetStream.m_NS= " & m_NS.ToString)
                     ' Each message is one ASCII line ending in CRLF, with fields separated by
                     ' "@S@", for example "ERROR@S@box@S@text". Non-ASCII characters are not
                     ' preserved, and text containing "@S@" or line breaks is sent unchanged.
                     Dim _bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(pString & vbCrLf)
-                    Trace.WriteLine("m_Client.GetStream._bytes= " & m_NS.ToString)
+                    Trace.WriteLine("DSDS m_Client.GetStream._bytes= " & m_NS.ToString)
                     m_NS.Write(_bytes, 0, _bytes.Length)
                 Catch ex As Exception
 
-                    Trace.WriteLine("GetsDSDS Error writing back to status, there may be no client connected: " & ex.Message)
+                    Trace.WriteLine("DSDS Error writing back to status, there may be no client connected: " & ex.Message)
                     ' After a write error the client is forgotten, so later messages are dropped
                     ' until ProvideClient is called again.
                     m_NS = Nothing
@@ -432,7 +432,7 @@ Module Module1
 
             ' Lines starting with "DSDS " are written only to the trace file and are not forwarded
             ' to the monitoring client. ServerManager uses this prefix for lines it traces while
-            ' holding its lock and setting up a new client.
+            ' holding its lock, so a traced line never sends itself again.
             If message.StartsWith("DSDS ") = False Then
                 ServerManager.SendLog(message)
             End If
