@@ -61,11 +61,15 @@ static int tcp_connect(const char *host, int port, char *err)
     return fd;
 }
 
-/* Waits up to timeout seconds: 1 when there is something to read, 0 when the time ran out. */
+/* Waits up to timeout seconds: 1 when there is something to read, 0 when the time ran out.
+ * Mono's garbage collector stops threads with signals, so an interrupted call is made again. */
 static int wait_readable(int fd, int timeout)
 {
     struct pollfd p = { fd, POLLIN, 0 };
-    int rc = poll(&p, 1, timeout * 1000);
+    int rc;
+    do
+        rc = poll(&p, 1, timeout * 1000);
+    while (rc < 0 && errno == EINTR);
     return rc < 0 ? -1 : rc;
 }
 
@@ -79,6 +83,8 @@ int PLAINsend(int h, const char *buf, int *err)
     size_t len = strlen(buf), done = 0;
     while (done < len) {
         ssize_t n = send(h, buf + done, len - done, MSG_NOSIGNAL);
+        if (n < 0 && errno == EINTR)
+            continue;
         if (n < 0) {
             *err = errno;
             return -1;
@@ -99,7 +105,9 @@ int PLAINrecv(int h, char *buf, int timeout, int *err)
         *err = rc < 0 ? errno : 0;
         return rc;
     }
-    n = recv(h, buf, TEXT_MAX - 1, 0);
+    do
+        n = recv(h, buf, TEXT_MAX - 1, 0);
+    while (n < 0 && errno == EINTR);
     if (n <= 0) {
         *err = n < 0 ? errno : 0;
         return -1;
