@@ -129,7 +129,14 @@ Public Class ServiceTests
         Trace.Listeners.Add(tracing)
 
         Using status As New TcpClient()
-            status.Connect(IPAddress.Loopback, port)
+            Dim deadline As DateTime = DateTime.Now.AddSeconds(10)
+            Do Until status.Connected
+                Try
+                    status.Connect(IPAddress.Loopback, port)
+                Catch ex As SocketException When DateTime.Now < deadline
+                    Thread.Sleep(100)
+                End Try
+            Loop
             status.GetStream().ReadTimeout = 10000
             Dim reader As New StreamReader(status.GetStream())
             Dim pidLine As String = "PID@S@" & Process.GetCurrentProcess().Id

@@ -108,6 +108,7 @@ Partial Class MailHandler
         '
         'btnStart
         '
+        Me.btnStart.Font = New System.Drawing.Font("Tahoma", 8.0!, System.Drawing.FontStyle.Regular)
         Me.btnStart.Location = New System.Drawing.Point(8, 30)
         Me.btnStart.Name = "btnStart"
         Me.btnStart.Size = New System.Drawing.Size(112, 19)
@@ -116,6 +117,7 @@ Partial Class MailHandler
         '
         'btnStop
         '
+        Me.btnStop.Font = New System.Drawing.Font("Tahoma", 8.0!, System.Drawing.FontStyle.Regular)
         Me.btnStop.Location = New System.Drawing.Point(129, 30)
         Me.btnStop.Name = "btnStop"
         Me.btnStop.Size = New System.Drawing.Size(103, 19)
@@ -162,6 +164,7 @@ Partial Class MailHandler
         '
         'btnLog
         '
+        Me.btnLog.Font = New System.Drawing.Font("Tahoma", 8.0!, System.Drawing.FontStyle.Regular)
         Me.btnLog.Location = New System.Drawing.Point(8, 56)
         Me.btnLog.Name = "btnLog"
         Me.btnLog.Size = New System.Drawing.Size(95, 17)

@@ -18,7 +18,8 @@ Partial Public Class MailHandler
     Private m_StatusInfo As StatusInfo
     Public gotnewitem As Boolean
     Dim m_TraceFileLocationBasic As String
-    Private m_DisablePopup As Boolean = False
+    ' True until Load has set the controls, so the designer's values are not saved either.
+    Private m_DisablePopup As Boolean = True
     <DllImport("coredll.dll")> _
     Private Shared Sub SHCreateShortcut(ByVal shortcut As String, ByVal target As String)
     End Sub
@@ -180,11 +181,11 @@ Partial Public Class MailHandler
             frmSettings.nudRefreshConnection.Value = iSettings.RefreshConnection
             frmSettings.nudStatusServicePort.Value = iSettings.StatusServicePort
 
-            ' The stored SpecificConnection is the combo index itself, and -1 means "Auto". A
-            ' number larger than the item count makes SelectedIndex throw
+            ' The stored SpecificConnection is the position in GetAvailableDestinations, and -1
+            ' means "Auto". A number past the last destination makes SelectedIndex throw
             ' ArgumentOutOfRangeException.
             If iSettings.SpecificConnection <> -1 Then
-                frmSettings.cbDestinations.SelectedIndex = iSettings.SpecificConnection
+                frmSettings.cbDestinations.SelectedIndex = iSettings.SpecificConnection + 1
             Else
                 frmSettings.cbDestinations.SelectedIndex = 0
             End If
@@ -226,9 +227,9 @@ Partial Public Class MailHandler
             End If
 
             If doit Then
-                ' idx + 1 gives back SelectedIndex. For example, the second destination is at
-                ' combo index 2 and is stored as 2, which the load step above selects again.
-                ret.SpecificConnection = idx + 1
+                ' idx is the position that the service hands to ensureconnected. For example, the
+                ' second destination is at combo index 2 and is stored as 1.
+                ret.SpecificConnection = idx
             Else
                 ret.SpecificConnection = -1
             End If
@@ -384,7 +385,7 @@ Partial Public Class MailHandler
     Private Function GetApplicationDirectory() As String
         Dim uriAppCodeBase As String
         uriAppCodeBase = Assembly.GetExecutingAssembly.GetName.CodeBase
-        Return System.IO.Path.GetDirectoryName(uriAppCodeBase.Replace("file:\", ""))
+        Return System.IO.Path.GetDirectoryName(uriAppCodeBase.Replace("file:\", "").Replace("file://", ""))
     End Function
 
     Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStart.Click
@@ -423,11 +424,19 @@ Partial Public Class MailHandler
 
                 folderexe = GetApplicationDirectory()
                 fileexe = System.IO.Path.Combine(folderexe, ServicePrg)
-                ' The path is quoted so folders containing spaces work; Shell returns the new
-                ' process ID, which goes into m_Id.
-                m_Id = Shell(Chr(34) & fileexe & Chr(34), AppWinStyle.Hide)
+                ' The path is quoted so folders containing spaces work; m_Id waits for the
+                ' service's own PID statement, which is then logged.
+                m_Id = -1
+                Shell(Chr(34) & fileexe & Chr(34), AppWinStyle.Hide)
                 Me.Focus()
                 AddLog("Service *" & ServicePrg & "* successfully started.")
+                ' The service needs a moment to open its status port.
+                Thread.Sleep(1500)
+                m_ClientThread = New ClientThread(nudPort.Value)
+                If m_ClientThread.m_ConnectionProblem = False Then
+                    m_ClientThread.Thread = New Thread(AddressOf m_ClientThread.WorkThread)
+                    m_ClientThread.Thread.Start()
+                End If
             End If
         Catch ex As Exception
             AddLog("Error:" & ex.Message)
@@ -482,6 +491,18 @@ Partial Public Class MailHandler
                 Trace.Write("Service *" & ServicePrg & "* is not running.")
                 MsgBox("Service *" & ServicePrg & "* is not running.", MsgBoxStyle.Information, "MailHandler-Service")
             End If
+            SyncLock m_Lock
+                m_StatusInfo = Nothing
+                If lstMailboxes.SelectedIndex >= 0 AndAlso m_Status.ContainsKey(lstMailboxes.Text) Then
+                    m_StatusInfo = m_Status.Item(lstMailboxes.Text)
+                End If
+            End SyncLock
+            If m_StatusInfo IsNot Nothing Then
+                Dim frmStatus As New StatusDisplay
+                frmStatus.StatusInfo = m_StatusInfo
+                frmStatus.PID = m_Id
+                frmStatus.ShowDialog()
+            End If
         Catch ex As Exception
             AddLog("Error:" & ex.Message)
             Trace.Write("Error:" & ex.Message)
@@ -533,8 +554,8 @@ OnError:
         Next
         m_TraceFileLocationBasic = all.TraceFileLocationBasic
 
-        ' Suppresses the save-file dialog in chkTracingBasic_CheckStateChanged while the controls
-        ' are set from saved values.
+        ' Suppresses the save-file dialog in chkTracingBasic_CheckStateChanged, and the save in
+        ' nudPort_ValueChanged, while the controls are set from saved values.
         m_DisablePopup = True
         chktbLogUpdate.Checked = all.AutoLogUpdate
         chkTracingBasic.Checked = all.DoTracing
@@ -544,6 +565,8 @@ OnError:
         End If
 
         m_DisablePopup = False
+        ' With no port saved yet, the shown one is saved for the service.
+        If all.StatusPortBasic = -1 Then nudPort_ValueChanged(nudPort, e)
 
         If m_AutoStartCheckConfig Then
             Me.InitStartDone = True
@@ -587,6 +610,9 @@ OnError:
     ''' Every value change is saved at once; the designer limits the port to 0..65535.
     ''' </summary>
     Private Sub nudPort_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles nudPort.ValueChanged
+        If m_DisablePopup Then
+            Exit Sub
+        End If
         Dim all As New ImapPusher.AppSettingsCollection
         all.StatusPortBasic = nudPort.Value
         all.Save()
@@ -615,8 +641,8 @@ OnError:
         End SyncLock
     End Sub
     ''' <summary>
-    ''' "PID changed" is logged only while m_Id is still -1, before btnStart or an earlier PID
-    ''' statement set it.
+    ''' "PID changed" is logged only while m_Id is still -1, as btnStart leaves it, until the
+    ''' first PID statement sets it.
     ''' </summary>
     Private Sub m_ServerThread_PID(ByVal pValue As Integer) Handles m_ClientThread.PID
         SyncLock m_Lock
@@ -664,7 +690,7 @@ OnError:
     ''' The handler also runs when Load sets the checkbox from the saved setting, and that is how
     ''' the log thread starts at launch.
     ''' </summary>
-    Private Sub chktbLogUpdate_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chktbLogUpdate.CheckStateChanged
+    Private Sub chktbLogUpdate_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chktbLogUpdate.CheckedChanged
         Dim all As New ImapPusher.AppSettingsCollection
         m_AutoLogUpdate = chktbLogUpdate.Checked
         all.AutoLogUpdate = chktbLogUpdate.Checked
