@@ -49,7 +49,7 @@ Public Class MailHandlerTests
             Do Until status.ContainsKey("box") OrElse DateTime.Now > deadline
                 Thread.Sleep(200)
             Loop
-            Dim pid As Integer = Process.GetProcessesByName("mono").Concat(Process.GetProcessesByName("mono-sgen")).Single(Function(p) IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("ImapPusherService.exe")).Id
+            Dim pid As Integer = OpenNETCF.ToolHelp.ProcessEntry.GetProcesses().Single(Function(p) p.ExeFile = "ImapPusherService.exe").ProcessID
             Dim log As String = String.Join(vbLf, form.m_Log.ToArray())
             Assert.Contains("PID changed to " & pid, log)
             Assert.Contains("box:socket errored out.", log)

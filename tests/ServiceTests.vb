@@ -147,8 +147,8 @@ Public Class ServiceTests
             Do
                 lines.Add(reader.ReadLine())
             Loop Until lines(lines.Count - 1).StartsWith("ERROR")
-            lines.RemoveAll(Function(l) l.StartsWith("LOG@S@"))
-            Assert.Equal({pidLine, "ERROR@S@box@S@broken"}, lines.ToArray())
+            ' Trace lines of other threads may come between, each as PID and LOG.
+            Assert.Equal({pidLine, "ERROR@S@box@S@broken"}, lines.Skip(lines.Count - 2).ToArray())
         End Using
         Trace.Listeners.Remove(tracing)
     End Sub

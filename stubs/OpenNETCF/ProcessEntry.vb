@@ -25,7 +25,11 @@ Namespace ToolHelp
         Public Shared Function GetProcesses() As ProcessEntry()
             Dim entries As New Collections.Generic.List(Of ProcessEntry)
             For Each p As Process In Process.GetProcesses()
-                entries.Add(New ProcessEntry(p))
+                Try
+                    entries.Add(New ProcessEntry(p))
+                Catch ex As InvalidOperationException
+                    ' The process ended while the list was taken.
+                End Try
             Next
             Return entries.ToArray()
         End Function
