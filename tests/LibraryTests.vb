@@ -2,7 +2,7 @@ Imports ImapPusher
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-Public Module TestFolders
+Public Module TestSetup
     ''' <summary>
     ''' Points the application-data folder, and so MailHandler.xml, at a new empty folder.
     ''' </summary>
@@ -11,6 +11,13 @@ Public Module TestFolders
         Directory.CreateDirectory(folder)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
         Return folder
+    End Function
+
+    Public Function FreePort() As Integer
+        Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        free.Start()
+        FreePort = CType(free.LocalEndpoint, Net.IPEndPoint).Port
+        free.Stop()
     End Function
 End Module
 

@@ -1,18 +1,9 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Threading
 Imports ImapPusher
 
 ''' <summary>MailHandler's form, shown under the test display (xvfb-run) as the program shows it.</summary>
 Public Class MailHandlerTests
-
-    Private Shared Function FreePort() As Integer
-        Dim free As New TcpListener(IPAddress.Loopback, 0)
-        free.Start()
-        FreePort = CType(free.LocalEndpoint, IPEndPoint).Port
-        free.Stop()
-    End Function
 
     <Fact>
     Public Sub M1_SavedStatusPortSurvivesTheNextStart()

@@ -118,10 +118,7 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub S2_StatusClientGetsPidThenError()
-        Dim free As New TcpListener(IPAddress.Loopback, 0)
-        free.Start()
-        Dim port As Integer = CType(free.LocalEndpoint, IPEndPoint).Port
-        free.Stop()
+        Dim port As Integer = FreePort()
         Dim listener As New Thread(AddressOf New ListenerManager(port).WorkerThread)
         listener.Start()
         ' Tracing on, as Main sets it up: every trace line is sent on as a LOG line too.
