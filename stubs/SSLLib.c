@@ -20,6 +20,12 @@
 static SSL *ssl_of[MAX_HANDLES];
 static SSL_CTX *ctx;
 
+/* The TLS connection behind a handle, or NULL when the handle has none. */
+static SSL *ssl_at(int h)
+{
+    return h >= 0 && h < MAX_HANDLES ? ssl_of[h] : NULL;
+}
+
 static void text(char *dst, const char *src)
 {
     snprintf(dst, TEXT_MAX, "%s", src);
@@ -150,13 +156,14 @@ int sslsocket(const char *host, int port, char *err)
 
 int sslsend(int h, const char *buf, int *err)
 {
+    SSL *ssl = ssl_at(h);
     int len = (int)strlen(buf), n;
     *err = 0;
-    if (h < 0 || h >= MAX_HANDLES || ssl_of[h] == NULL)
+    if (ssl == NULL)
         return -1;
-    n = SSL_write(ssl_of[h], buf, len);
+    n = SSL_write(ssl, buf, len);
     if (n <= 0) {
-        *err = SSL_get_error(ssl_of[h], n);
+        *err = SSL_get_error(ssl, n);
         return -1;
     }
     return n;
@@ -164,19 +171,20 @@ int sslsend(int h, const char *buf, int *err)
 
 int sslrecv(int h, char *buf, int timeout, int *err)
 {
+    SSL *ssl = ssl_at(h);
     int n;
     buf[0] = 0;
     *err = 0;
-    if (h < 0 || h >= MAX_HANDLES || ssl_of[h] == NULL)
+    if (ssl == NULL)
         return -1;
-    if (SSL_pending(ssl_of[h]) == 0) {
+    if (SSL_pending(ssl) == 0) {
         int rc = wait_readable(h, timeout);
         if (rc <= 0)
             return rc;
     }
-    n = SSL_read(ssl_of[h], buf, TEXT_MAX - 1);
+    n = SSL_read(ssl, buf, TEXT_MAX - 1);
     if (n <= 0) {
-        *err = SSL_get_error(ssl_of[h], n);
+        *err = SSL_get_error(ssl, n);
         return -1;
     }
     buf[n] = 0;
@@ -185,11 +193,12 @@ int sslrecv(int h, char *buf, int timeout, int *err)
 
 int sslsocketclose(int h, int *err)
 {
+    SSL *ssl = ssl_at(h);
     *err = 0;
-    if (h < 0 || h >= MAX_HANDLES || ssl_of[h] == NULL)
+    if (ssl == NULL)
         return -1;
-    SSL_shutdown(ssl_of[h]);
-    SSL_free(ssl_of[h]);
+    SSL_shutdown(ssl);
+    SSL_free(ssl);
     ssl_of[h] = NULL;
     return PLAINsocketclose(h, err);
 }
