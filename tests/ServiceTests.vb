@@ -77,17 +77,19 @@ Public Class ServiceTests
     End Function
 
     <Fact>
-    Public Sub S3_IdleReportsANewExistsCount()
-        Dim peer As New ScriptedPeer
-        Dim client As New ImapClient("127.0.0.1", peer.Port, False, 10, 0, 1)
-        Dim notified As New ManualResetEventSlim
-        AddHandler client.NotifyMail, Sub() notified.Set()
-        StartConnect(client, New Exception(0) {})
+    Public Sub S3_EachMailboxReportsItsNewExistsCount()
+        ' One client a mailbox, as the service runs them: the same count on the second is news too.
+        For Each peer As ScriptedPeer In {New ScriptedPeer, New ScriptedPeer}
+            Dim client As New ImapClient("127.0.0.1", peer.Port, False, 10, 0, 1)
+            Dim notified As New ManualResetEventSlim
+            AddHandler client.NotifyMail, Sub() notified.Set()
+            StartConnect(client, New Exception(0) {})
 
-        peer.LoginToIdle()
-        Assert.False(notified.Wait(500))
-        peer.Send("* 42 EXISTS")
-        Assert.True(notified.Wait(10000))
+            peer.LoginToIdle()
+            Assert.False(notified.Wait(500))
+            peer.Send("* 1 EXISTS")
+            Assert.True(notified.Wait(10000))
+        Next
     End Sub
 
     <Fact>

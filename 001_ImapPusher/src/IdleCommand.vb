@@ -6,11 +6,6 @@ Public Class IdleCommand
     Private Const CMD_NAME As String = "IDLE"
     Private m_Idling As Boolean
     Private Shared m_Lock As New Object
-    ''' <summary>
-    ''' Shared by all instances, so the last EXISTS count carries over idle refreshes and
-    ''' reconnects. Starting at -1 makes the first count always notify.
-    ''' </summary>
-    Private Shared m_Exists As Long = -1
 
     Public Sub New(ByVal pClient As ImapClient)
         MyBase.New(pClient)
@@ -57,11 +52,11 @@ Public Class IdleCommand
 
                 System.Diagnostics.Trace.WriteLine("new mailbox count: " + existCount.ToString())
                 ' Any change notifies, including a drop in the count.
-                If (existCount <> m_Exists) Then
+                If (existCount <> m_Client.m_Exists) Then
                     m_Client.RaiseNotifyMail()
                 End If
 
-                m_Exists = existCount
+                m_Client.m_Exists = existCount
             End If
 
             Return True

@@ -32,7 +32,11 @@ Public Class ImapClient
     Private m_RefreshConnection As Integer
 
     'refresh checks
-    Private m_Exists As Long
+    ''' <summary>
+    ''' The last EXISTS count of this client's mailbox, kept across idle refreshes. Starting at -1
+    ''' makes the first count always notify.
+    ''' </summary>
+    Friend m_Exists As Long = -1
 
     Public Event NotifyMail()
 
