@@ -19,6 +19,9 @@ Module Module1
             Trace.Listeners.Add(ttwtl)
             ' AutoFlush writes each trace line to the file immediately.
             Trace.AutoFlush = True
+            ' The listener sends lines on through ServerManager, which traces under its own lock,
+            ' so Trace must not hold a lock of its own around the listener.
+            Trace.UseGlobalLock = False
 
         End If
 
@@ -425,8 +428,15 @@ Module Module1
 
         Sub New(ByVal pParam As String)
             MyBase.New(pParam)
-
+            ' Trace takes no lock around this listener, so the file's writer locks each call.
+            If Writer IsNot Nothing Then Writer = IO.TextWriter.Synchronized(Writer)
         End Sub
+
+        Public Overrides ReadOnly Property IsThreadSafe() As Boolean
+            Get
+                Return True
+            End Get
+        End Property
 
         Public Overrides Sub WriteLine(ByVal message As String)
 
