@@ -235,7 +235,8 @@ Partial Public Class MailHandler
             End If
 
             ' Remove first because Dictionary.Add throws on a key that already exists. A profile
-            ' with the same mailbox name is replaced.
+            ' with the same mailbox name is replaced, and an edited one leaves under its old name.
+            If pMailboxName IsNot Nothing Then all.Settings.Remove(pMailboxName)
             If all.Settings.ContainsKey(ret.MailboxName) Then
                 all.Settings.Remove(ret.MailboxName)
             End If

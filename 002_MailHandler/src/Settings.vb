@@ -51,8 +51,9 @@ Public Class Settings
         Dim btnLocation As System.Drawing.Point = btnSchedulerManager.Location
 
         ' Both branches move the button to (3, 179) at 160x18, and only the text changes. The
-        ' designer starts it at (3, 210), so the first click also moves it up.
-        If (btnLocation.X = 3 And btnSchedulerManager.Location.Y = 179) Or btnSchedulerManager.Text = "Scheduler Mode - [Off]" Then
+        ' designer starts it at (3, 210), so the first click also moves it up and turns it [On];
+        ' later clicks switch [Off] and [On] by the text.
+        If (btnLocation.X = 3 And btnSchedulerManager.Location.Y = 210) Or btnSchedulerManager.Text = "Scheduler Mode - [Off]" Then
             btnSchedulerManager.Location = New Point(3, 179)
             btnSchedulerManager.Size = New Size(160, 18)
             btnSchedulerManager.Text = "Scheduler Mode - [On]"
