@@ -22,6 +22,15 @@ Public Class MailHandlerTests
         timer.Start()
     End Sub
 
+    ''' <summary>Waits up to 20 seconds for pDone while the form's thread keeps handling its messages.</summary>
+    Private Shared Sub WaitUntil(ByVal pDone As Func(Of Boolean))
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until pDone() OrElse DateTime.Now > deadline
+            Windows.Forms.Application.DoEvents()
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
     <Fact>
     Public Sub M2_NewSavesM3_EditRenamesM4_DeleteRemovesM11_SchedulerToggles()
         NewSettingsFolder()
@@ -106,12 +115,8 @@ Public Class MailHandlerTests
         form.Show()
         form.chktbLogUpdate.Checked = True
         form.AddLog("a line for the log box")
-        Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
-        ' The log thread fills the box through the form's thread, so that thread keeps running.
-        Do Until form.tbLog.Text.Contains("a line for the log box") OrElse DateTime.Now > deadline
-            Windows.Forms.Application.DoEvents()
-            Thread.Sleep(50)
-        Loop
+        ' The log thread fills the box through the form's thread.
+        WaitUntil(Function() form.tbLog.Text.Contains("a line for the log box"))
         Assert.Contains("a line for the log box", form.tbLog.Text)
 
         form.btnLog.PerformClick()
@@ -141,16 +146,11 @@ Public Class MailHandlerTests
             peer.Accept()
             Dim login As String = peer.Expect("LOGIN ""user"" ""pw""")
             Dim pid As Integer = OpenNETCF.ToolHelp.ProcessEntry.GetProcesses().Single(Function(p) p.ExeFile = "ImapPusherService.exe").ProcessID
-            Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
-            Do Until String.Join(vbLf, form.m_Log.ToArray()).Contains("PID changed to " & pid) OrElse DateTime.Now > deadline
-                Thread.Sleep(200)
-            Loop
+            WaitUntil(Function() String.Join(vbLf, form.m_Log.ToArray()).Contains("PID changed to " & pid))
             ' Once MailHandler listens, the refused login comes through as the mailbox's one error.
             peer.Send(login & " NO wrong password")
             ' The service traces after it reports the error, and both come in that order.
-            Do Until String.Join(vbLf, form.m_Log.ToArray()).Contains("box:can't continue") OrElse DateTime.Now > deadline
-                Thread.Sleep(200)
-            Loop
+            WaitUntil(Function() String.Join(vbLf, form.m_Log.ToArray()).Contains("box:can't continue"))
 
             Dim shown As New List(Of String)
             WhenShown("MailHandler-Service", Sub(f) f.Close())
