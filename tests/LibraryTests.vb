@@ -29,6 +29,7 @@ Public Class LibraryTests
         Dim all As New AppSettingsCollection
         Dim box As New AppSettings With {.MailboxName = "Mobil", .Username = "user", .Password = "s3cret", .Server = "localhost", .Port = 143, .SpecificConnection = -1, .RefreshSocketReset = 600, .RefreshSocketRead = 5, .RefreshConnection = 60}
         all.Settings.Add(box.MailboxName, box)
+        all.SettingsTimePeriode.Add(box.MailboxName, New AppSettingsTimePeriode With {.PeriodeMailboxName = "Mobil", .PeriodeRerunTime = 10})
         all.StatusPortBasic = 52000
         all.Save()
 
@@ -41,6 +42,7 @@ Public Class LibraryTests
         Assert.Equal(143, again.Settings("Mobil").Port)
         Assert.False(again.Settings("Mobil").UseSpecific)
         Assert.Equal(52000, again.StatusPortBasic)
+        Assert.Equal(10, again.SettingsTimePeriode("Mobil").PeriodeRerunTime)
     End Sub
 
     <Fact>

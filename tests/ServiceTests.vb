@@ -11,6 +11,7 @@ Imports ImapPusherService
 ''' </summary>
 Friend Class ScriptedPeer
     Private m_Listener As New TcpListener(IPAddress.Loopback, 0)
+    Private m_Connection As TcpClient
     Private m_Reader As StreamReader
     Private m_Writer As StreamWriter
 
@@ -25,7 +26,10 @@ Friend Class ScriptedPeer
     End Property
 
     Public Sub Accept()
-        Dim stream As NetworkStream = m_Listener.AcceptTcpClient().GetStream()
+        Dim accepting As Tasks.Task(Of TcpClient) = m_Listener.AcceptTcpClientAsync()
+        Assert.True(accepting.Wait(10000), "the client opened no connection")
+        m_Connection = accepting.Result
+        Dim stream As NetworkStream = m_Connection.GetStream()
         stream.ReadTimeout = 10000
         m_Reader = New StreamReader(stream)
         m_Writer = New StreamWriter(stream) With {.AutoFlush = True, .NewLine = ControlChars.CrLf}
@@ -43,21 +47,26 @@ Friend Class ScriptedPeer
         Return m_Reader.ReadLine()
     End Function
 
+    ''' <summary>Writes the lines at once, so that the client reads them together.</summary>
     Public Sub Send(ByVal ParamArray pLines() As String)
-        For Each line As String In pLines
-            m_Writer.WriteLine(line)
-        Next
+        m_Writer.Write(String.Join(ControlChars.CrLf, pLines) & ControlChars.CrLf)
     End Sub
 
-    ''' <summary>Answers LOGIN, CAPABILITY and SELECT INBOX and takes the client into IDLE.</summary>
-    Public Sub LoginToIdle()
+    ''' <summary>Drops the connection with a reset, as a server that goes away may.</summary>
+    Public Sub Drop()
+        m_Connection.LingerState = New LingerOption(True, 0)
+        m_Connection.Close()
+    End Sub
+
+    ''' <summary>Answers LOGIN, CAPABILITY and SELECT INBOX, takes the client into IDLE and returns its tag.</summary>
+    Public Function LoginToIdle() As String
         Accept()
         Send(Expect("LOGIN ""user"" ""pw""") & " OK logged in")
         Send("* CAPABILITY IMAP4rev1 IDLE", Expect("CAPABILITY") & " OK done")
         Send("* 1 EXISTS", Expect("SELECT INBOX") & " OK selected")
-        Expect("IDLE")
+        LoginToIdle = Expect("IDLE")
         Send("+ idling")
-    End Sub
+    End Function
 End Class
 
 Public Class ServiceTests
@@ -105,17 +114,45 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub S4_ReadTimeoutRenewsIdle()
+    Public Sub S4_ReadTimeoutRenewsIdleAndPumpsNoLineTwice()
         Dim peer As New ScriptedPeer
-        StartConnect(New ImapClient("127.0.0.1", peer.Port, False, 1, 0, 1), New Exception(0) {})
+        Dim client As New ImapClient("127.0.0.1", peer.Port, False, 2, 0, 1)
+        Dim notified As Integer
+        AddHandler client.NotifyMail, Sub() Interlocked.Increment(notified)
+        StartConnect(client, New Exception(0) {})
 
-        peer.LoginToIdle()
+        Dim idle As String = peer.LoginToIdle()
+        ' Two counts in one read notify twice; the timeout after them brings neither back.
+        peer.Send("* 2 EXISTS", "* 3 EXISTS")
         Assert.Equal("DONE", peer.NextLine())
+        peer.Send(idle & " OK idle done")
         Dim line As String = peer.NextLine()
         Do While line = "DONE"
             line = peer.NextLine()
         Loop
         Assert.Matches("^IMAP\d{4} IDLE$", line)
+        Assert.Equal(2, notified)
+    End Sub
+
+    <Fact>
+    Public Sub S4_ByeLogsOutAndIdlesAgainOnANewSocket()
+        Dim peer As New ScriptedPeer
+        Dim ended(0) As Exception
+        StartConnect(New ImapClient("127.0.0.1", peer.Port, False, 60, 1, 1), ended)
+
+        peer.LoginToIdle()
+        ' The old socket takes the LOGOUT and is closed.
+        peer.Send("* BYE going away")
+        peer.Expect("LOGOUT")
+        Assert.Null(peer.NextLine())
+        ' The IDLE of the old socket claims no line of the new one.
+        peer.LoginToIdle()
+        ' The client pauses a second after each read, so the reset has come when it takes the BYE:
+        ' its LOGOUT fails, and the new socket comes all the same.
+        peer.Send("* BYE going away")
+        peer.Drop()
+        peer.Accept()
+        Assert.Null(ended(0))
     End Sub
 
     <Fact>

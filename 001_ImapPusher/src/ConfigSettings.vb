@@ -271,6 +271,7 @@ Public Class AppSettings
             m_RefreshConnection = Integer.Parse(pEle.GetAttribute("RefreshConnection"))
             m_DoTracing = Boolean.Parse(pEle.GetAttribute("DoTracing"))
             m_TraceFileLocationBasic = pEle.GetAttribute("TraceFileLocationBasic")
+            m_AutoStartCheckConfig = Boolean.Parse(pEle.GetAttribute("AutoStartCheckConfig"))
         Catch ex As Exception
             MsgBox("It seems to be, that some parameter on Mailbox: " & m_MailboxName & " are new or changed." & vbLf & "Please recheck all your parameter again.", MsgBoxStyle.Information, "MailHandler - Loading Parameter")
         End Try
@@ -369,11 +370,11 @@ Public Class AppSettingsTimePeriode
             m_PeriodeEndTime = Value
         End Set
     End Property
-    Public Property PeriodeRerunTime() As Boolean
+    Public Property PeriodeRerunTime() As Integer
         Get
             Return m_PeriodeRerunTime
         End Get
-        Set(ByVal Value As Boolean)
+        Set(ByVal Value As Integer)
             m_PeriodeRerunTime = Value
         End Set
     End Property

@@ -144,12 +144,14 @@ Public Class ImapClient
     Private m_Socket As Integer
 
     ''' <summary>
-    ''' Clears commands queued for the old connection, while running commands are kept. A negative
-    ''' handle throws with the native error text. On success LOGIN is sent at once.
+    ''' Clears the commands queued or running on the old connection, whose replies can't come on
+    ''' the new one. A negative handle throws with the native error text. On success LOGIN is sent
+    ''' at once.
     ''' </summary>
     Public Sub SetUpSocket()
         m_Socket = 0
         m_CmdQueue.Clear()
+        m_RunningCommands.Clear()
         Dim sb As New StringBuilder(1024)
 
         If m_PortSSL Then
@@ -208,10 +210,11 @@ Public Class ImapClient
 
     Public Sub Connect(ByVal pUserName As String, ByVal pPassword As String)
         'prepare for work !
-        m_UserName = """" + pUserName + """"
-        ' Both values are wrapped in double quotes for the LOGIN line, so "user" is sent for user.
+        m_UserName = """" + Replace(Replace(pUserName, "\", "\\"), """", "\""") + """"
+        ' Both values go out as IMAP quoted strings, so "user" is sent for user, and a backslash or
+        ' double quote inside gets a backslash before it.
         ' Connect never returns normally. It loops until an exception escapes.
-        m_Password = """" + pPassword + """"
+        m_Password = """" + Replace(Replace(pPassword, "\", "\\"), """", "\""") + """"
         SetUpSocket()
 
         'now start the reading loop
@@ -262,7 +265,12 @@ Public Class ImapClient
             Catch ex As System.Exception
                 System.Diagnostics.Trace.WriteLine(m_UserName + ":Error doing a read, trying to reset up connection. " + ex.Message)
                 'clean old connection
-                Logonout()
+                Try
+                    Logonout()
+                Catch exLogout As System.Exception
+                    ' A connection that the server has already dropped can't take the LOGOUT.
+                End Try
+                Disconnect()
                 SetUpSocket()
             End Try
 
@@ -274,6 +282,8 @@ Public Class ImapClient
             Catch ex As TimeoutException
                 System.Diagnostics.Trace.WriteLine(m_UserName + ":Got timeout exception")
                 ResetIdle()
+                ' Nothing new was read, so the last response must not be pumped again.
+                response = ""
             End Try
 
 

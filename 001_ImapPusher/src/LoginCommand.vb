@@ -20,7 +20,7 @@ Public Class LoginCommand
     End Sub
 
     Public Overrides Sub Send()
-        ' Credentials go out as given. Connect has already wrapped both in double quotes.
+        ' Credentials go out as given. Connect has already made both IMAP quoted strings.
         Dim cmd As String = [CMD_NAME] + " " + m_UserName + " " + m_Password
         SendCore(cmd)
     End Sub
