@@ -71,6 +71,20 @@ Public Class MailHandlerTests
         Assert.Equal("s3cret", box.Password)
         Assert.Equal(ConnectionsEnumerator.GetAvailableConnections().Count - 1, box.SpecificConnection)
 
+        ' The time-period dialog opens filled from the same mailbox, its destination included.
+        Dim shownBox As String = Nothing
+        Dim shownDestination As Integer
+        WhenShown("Settings", Sub(f)
+                                  Dim dialog As Global.MailHandler.Settings = f
+                                  shownBox = dialog.tbBoxName.Text
+                                  shownDestination = dialog.cbDestinations.SelectedIndex
+                                  dialog.Close()
+                              End Sub)
+        form.GatherSettingsPeriodeTimePeriode("box")
+        Assert.Equal("box", shownBox)
+        Assert.Equal(box.SpecificConnection + 1, shownDestination)
+        Assert.Equal(box.SpecificConnection, New AppSettingsCollection().Settings("box").SpecificConnection)
+
         ' Edit under another name, Save Password unticked.
         form.lstMailboxes.SelectedIndex = 0
         WhenShown("Settings", Sub(f)
@@ -118,6 +132,12 @@ Public Class MailHandlerTests
         ' The log thread fills the box through the form's thread.
         WaitUntil(Function() form.tbLog.Text.Contains("a line for the log box"))
         Assert.Contains("a line for the log box", form.tbLog.Text)
+        ' Unticked and ticked again, AutoUpd runs the log thread anew.
+        form.chktbLogUpdate.Checked = False
+        form.chktbLogUpdate.Checked = True
+        form.AddLog("a line once AutoUpd is back")
+        WaitUntil(Function() form.tbLog.Text.Contains("a line once AutoUpd is back"))
+        Assert.Contains("a line once AutoUpd is back", form.tbLog.Text)
 
         form.btnLog.PerformClick()
         Dim maxHeight As Integer = form.tbLog.Height
@@ -167,6 +187,27 @@ Public Class MailHandlerTests
         End Try
         Assert.Contains("is now stopped", String.Join(vbLf, form.m_Log.ToArray()))
         Assert.Equal(0, TaskCMD.SearchTask("ImapPusherService.exe"))
+        form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub M5_AStatusConnectionResetEndsTheReaderWithNoLineTwice()
+        NewSettingsFolder()
+        Dim service As New ScriptedPeer
+        Dim form As New Global.MailHandler.MailHandler
+        form.Show()
+        ' The reader that Start or Connect hands the status port, here the test's own port.
+        Dim readerType As Type = GetType(Global.MailHandler.MailHandler).GetNestedType("ClientThread", Reflection.BindingFlags.NonPublic)
+        Dim reader As Object = Activator.CreateInstance(readerType, service.Port)
+        GetType(Global.MailHandler.MailHandler).GetProperty("m_ClientThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, reader)
+        Dim work As New Thread(Sub() readerType.GetMethod("WorkThread").Invoke(reader, Nothing))
+        work.Start()
+        service.Accept()
+        service.Send("LOG@S@one status line")
+        WaitUntil(Function() form.m_Log.ToArray().Any(Function(entry) entry.EndsWith("one status line")))
+        service.Drop()
+        Assert.True(work.Join(10000))
+        Assert.Single(form.m_Log.Where(Function(entry) entry.EndsWith("one status line")))
         form.Close()
     End Sub
 End Class

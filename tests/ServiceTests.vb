@@ -54,8 +54,8 @@ Friend Class ScriptedPeer
 
     ''' <summary>Drops the connection with a reset, as a server that goes away may.</summary>
     Public Sub Drop()
-        m_Connection.LingerState = New LingerOption(True, 0)
-        m_Connection.Close()
+        m_Connection.Client.LingerState = New LingerOption(True, 0)
+        m_Connection.Client.Close()
     End Sub
 
     ''' <summary>Answers LOGIN, CAPABILITY and SELECT INBOX, takes the client into IDLE and returns its tag.</summary>

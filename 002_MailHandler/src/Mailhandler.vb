@@ -54,17 +54,19 @@ Partial Public Class MailHandler
 
             Thread.Sleep(1000)
             Do While m_AutoLogUpdate
-                Dim i As Int32
+                Dim i As Int32 = 0
                 If gotnewitem Then
                     Dim ols As New StringBuilder
                     Try
-                        ' The flag is cleared before the queue is copied, so an item added during
-                        ' the copy sets it again and causes another pass.
-                        gotnewitem = False
-                        For Each itm As String In m_Log
-                            i += itm.Length
-                            ols.AppendLine(itm)
-                        Next
+                        ' The flag is cleared and the queue copied under the writers' lock, so an
+                        ' item added after the copy sets it again and causes another pass.
+                        SyncLock (m_LockWriter)
+                            gotnewitem = False
+                            For Each itm As String In m_Log
+                                i += itm.Length + Environment.NewLine.Length
+                                ols.AppendLine(itm)
+                            Next
+                        End SyncLock
 
                     Catch ex As Exception
                     End Try
@@ -129,7 +131,6 @@ Partial Public Class MailHandler
     ''' call adds one and then drops the oldest once the count goes over.
     ''' </summary>
     Public Sub AddLog(ByVal pLog As String, Optional ByVal doit As Boolean = False)
-        gotnewitem = True
         SyncLock (m_LockWriter)
             Try
                 ' The clear marker empties the queue, adds "Clear log", and is then logged itself
@@ -146,6 +147,8 @@ Partial Public Class MailHandler
                 MsgBox(DateTime.Now.ToString("yyyy-MM-dd/HH:mm:ss ") & vbLf & "Error on writing logging with item:" & pLog & vbLf & "Exception message: " & ex.Message)
             End Try
         End SyncLock
+        ' Set once the entry is in the queue, so the pass that clears it shows the entry.
+        gotnewitem = True
     End Sub
 
     Public Function GatherSettings(ByVal pMailboxName As String) As ImapPusher.AppSettings
@@ -249,6 +252,7 @@ Partial Public Class MailHandler
             ' A Nothing MailboxName tells callers the dialog was cancelled and nothing was saved.
             ret.MailboxName = Nothing
         End If
+        frmSettings.Dispose()
         Return ret
     End Function
 
@@ -262,10 +266,16 @@ Partial Public Class MailHandler
         ret = New ImapPusher.AppSettings
         alltp = New ImapPusher.AppSettingsTimePeriode
 
+        ' The destinations stand as in GatherSettings, "Auto" first.
+        frmSettings.cbDestinations.Items.Add("Auto")
+        For Each destination As String In GetAvailableDestinations()
+            frmSettings.cbDestinations.Items.Add(destination)
+        Next
+
         'first - check if the pMailboxName exist as a connection/profile
         '- if yes - fill-out the screen elements with the values
         '   the user may only change the values not the profile/connection-selection
-        If pMailboxName IsNot Nothing AndAlso ret.Username.Contains(pMailboxName) Then
+        If pMailboxName IsNot Nothing AndAlso all.Settings.ContainsKey(pMailboxName) Then
             '- if yes - fill-out the screen elements with the values
             Dim iSettings As ImapPusher.AppSettings
             iSettings = all.Settings(pMailboxName)
@@ -281,7 +291,7 @@ Partial Public Class MailHandler
             frmSettings.nudRefreshSocketRead.Value = iSettings.RefreshSocketRead
             frmSettings.nudRefreshConnection.Value = iSettings.RefreshConnection
             If iSettings.SpecificConnection <> -1 Then
-                frmSettings.cbDestinations.SelectedIndex = iSettings.SpecificConnection
+                frmSettings.cbDestinations.SelectedIndex = iSettings.SpecificConnection + 1
             End If
             If Not String.IsNullOrEmpty(iSettings.Password) Then
                 frmSettings.chkSaveSettings.Checked = True
@@ -333,6 +343,7 @@ Partial Public Class MailHandler
         Else
             ret.MailboxName = Nothing
         End If
+        frmSettings.Dispose()
         Return ret
 
     End Function
@@ -503,6 +514,7 @@ Partial Public Class MailHandler
                 frmStatus.StatusInfo = m_StatusInfo
                 frmStatus.PID = m_Id
                 frmStatus.ShowDialog()
+                frmStatus.Dispose()
             End If
         Catch ex As Exception
             AddLog("Error:" & ex.Message)
@@ -582,8 +594,8 @@ OnError:
     End Sub
 
     ''' <summary>
-    ''' Unticking still saves the current location; only the location is written here, not the
-    ''' DoTracing flag read at load.
+    ''' Tracing is on while a location is saved, so ticking saves the chosen location and
+    ''' unticking saves none; the location chosen stays the dialog's preset.
     ''' </summary>
     Private Sub chkTracingBasic_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkTracingBasic.CheckStateChanged
         If m_DisablePopup Then
@@ -603,7 +615,11 @@ OnError:
         End If
 
         Dim all As New ImapPusher.AppSettingsCollection
-        all.TraceFileLocationBasic = m_TraceFileLocationBasic
+        If chkTracingBasic.Checked Then
+            all.TraceFileLocationBasic = m_TraceFileLocationBasic
+        Else
+            all.TraceFileLocationBasic = ""
+        End If
         all.Save()
     End Sub
 
@@ -721,6 +737,8 @@ OnError:
                 mTh.Abort()
             Catch ex As Exception
             End Try
+            ' The aborted loop never reaches its own reset, so ticking again can start a new one.
+            mRunning = False
             Try
                 mTh = Nothing
 
@@ -864,6 +882,8 @@ OnError:
                 Try
                     count = stream.Read(array, 0, array.Length)
                 Catch ex As Exception
+                    ' A broken connection ends the loop as a closed one does.
+                    count = 0
                 End Try
             Loop
         End Sub
@@ -887,6 +907,7 @@ OnError:
                     count = stream.Read(array, 0, array.Length)
                 Catch ex As Exception
                     My.Forms.MailHandler.AddLog("!Warning-A04!" & vbNewLine & ex.Message)
+                    count = 0
                 End Try
             Loop
         End Sub
