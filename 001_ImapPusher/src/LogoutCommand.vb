@@ -18,7 +18,8 @@ Public Class LogoutCommand
     End Sub
 
     ''' <summary>
-    ''' Connect calls SetUpSocket right after this, and SetUpSocket clears CmdQueue.
+    ''' Connect closes the old socket right after this, and SetUpSocket then clears CmdQueue and the
+    ''' running commands, this one included.
     ''' </summary>
     Public Overrides Sub Send()
         SendCore([CMD_NAME])
