@@ -27,8 +27,7 @@ Public Class CapabilitiesCommand
     End Function
 
     Public Overrides Sub Send()
-        Dim cmd As String = [CMD_NAME]
-        SendCore(cmd)
+        SendCore(CMD_NAME)
     End Sub
 
     ''' <summary>

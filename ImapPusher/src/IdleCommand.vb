@@ -65,7 +65,7 @@ Public Class IdleCommand
 
     Public Overrides Sub Send()
         SyncLock m_Lock
-            SendCore([CMD_NAME])
+            SendCore(CMD_NAME)
         End SyncLock
     End Sub
 End Class

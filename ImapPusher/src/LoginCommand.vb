@@ -21,7 +21,7 @@ Public Class LoginCommand
 
     Public Overrides Sub Send()
         ' Credentials go out as given. Connect has already made both IMAP quoted strings.
-        Dim cmd As String = [CMD_NAME] + " " + m_UserName + " " + m_Password
+        Dim cmd As String = CMD_NAME + " " + m_UserName + " " + m_Password
         SendCore(cmd)
     End Sub
 

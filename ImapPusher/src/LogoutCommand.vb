@@ -22,7 +22,7 @@ Public Class LogoutCommand
     ''' running commands, this one included.
     ''' </summary>
     Public Overrides Sub Send()
-        SendCore([CMD_NAME])
+        SendCore(CMD_NAME)
     End Sub
 
     Public Overrides Function ProcessOK(ByVal pLine As String) As Boolean
