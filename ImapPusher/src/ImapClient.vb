@@ -181,10 +181,10 @@ Public Class ImapClient
         loginCmd.Send()
     End Sub
 
-    Private Sub Logonout()
-        Dim loginoutCmd As New LogoutCommand(Me)
-        m_RunningCommands.Add(loginoutCmd)
-        loginoutCmd.Send()
+    Private Sub Logout()
+        Dim logoutCmd As New LogoutCommand(Me)
+        m_RunningCommands.Add(logoutCmd)
+        logoutCmd.Send()
     End Sub
 
     Public Sub ResetIdle()
@@ -225,14 +225,8 @@ Public Class ImapClient
         'reading is always blocking the thread because we have to wait for the server ok ...
         Dim response As String = Read()
 
-        Dim datestart As DateTime
-
         Dim PumpErr As Boolean
         Dim readerror As Boolean
-        Dim spantime As TimeSpan
-
-        datestart = DateTime.Now
-        spantime = New TimeSpan(0, 0, 5)
 
         Do While (1 = 1)
 
@@ -266,7 +260,7 @@ Public Class ImapClient
                 System.Diagnostics.Trace.WriteLine(m_UserName + ":Error doing a read, trying to reset up connection. " + ex.Message)
                 'clean old connection
                 Try
-                    Logonout()
+                    Logout()
                 Catch exLogout As System.Exception
                     ' A connection that the server has already dropped can't take the LOGOUT.
                 End Try
@@ -406,8 +400,7 @@ Public Class ImapClient
         Try
             Try
                 If Len(server + "_") > 1 Then
-                    Dim ipEntry As IPHostEntry
-                    ipEntry = Dns.GetHostEntry(server)
+                    Dns.GetHostEntry(server)
                     Return True
                 End If
             Catch ex As Exception
@@ -422,7 +415,7 @@ Public Class ImapClient
             Dim localIPAddress As String
             localIPAddress = hostEntry.AddressList(0).ToString()
 
-            Dim LoopbackIP As String = IPAddress.Parse("127.0.0.1").ToString()
+            Dim LoopbackIP As String = IPAddress.Loopback.ToString()
 
             If localIPAddress <> LoopbackIP Then
                 Return True
