@@ -154,15 +154,15 @@ Public Class AppSettings
 
         Dim encstr() As Byte
         Dim encode As CryptoStream
-        Dim inputByte() As Byte
-        Dim mryInput As MemoryStream
+        Dim outputByte() As Byte
+        Dim mryOutput As MemoryStream
         Dim mySecretKey As Rijndael = Rijndael.Create
         Dim myEncryptor As ICryptoTransform
         mySecretKey.IV = m_IV
         mySecretKey.Key = m_Key
         myEncryptor = mySecretKey.CreateEncryptor(m_Key, m_IV)
-        mryInput = New MemoryStream
-        encode = New CryptoStream(mryInput, myEncryptor, CryptoStreamMode.Write)
+        mryOutput = New MemoryStream
+        encode = New CryptoStream(mryOutput, myEncryptor, CryptoStreamMode.Write)
         With New ASCIIEncoding
             Dim hexBuilder As New System.Text.StringBuilder
             ' Each character becomes its ASCII code in uppercase hex with no padding, followed by
@@ -177,11 +177,11 @@ Public Class AppSettings
         End With
         encode.Write(encstr, 0, encstr.Length)
         encode.FlushFinalBlock()
-        inputByte = mryInput.ToArray()
+        outputByte = mryOutput.ToArray()
         ' The result is Base64 of the ciphertext. Rijndael.Create defaults to a 128-bit block with
         ' CBC and PKCS7 padding, so the six bytes of "41 62 " pad to 16 and give a 24-character
         ' string.
-        Return Convert.ToBase64String(inputByte)
+        Return Convert.ToBase64String(outputByte)
     End Function
     Public Function DecryptPassword(ByVal pPassword As String) As String
         ' Nothing and "" pass through unchanged. This matches what EncryptPassword writes for an
@@ -421,8 +421,8 @@ Public Class AppSettingsTimePeriode
             pEle.SetAttribute("DaySo", m_PeriodeDaySo.ToString)
             ' Only the time of day is kept. On load, Date.Parse of such a string gives that time
             ' on the current date.
-            pEle.SetAttribute("StartTime", Format(m_PeriodeStartTime, "HH:mm:ss").ToString())
-            pEle.SetAttribute("EndTime", Format(m_PeriodeEndTime, "HH:mm:ss").ToString())
+            pEle.SetAttribute("StartTime", Format(m_PeriodeStartTime, "HH:mm:ss"))
+            pEle.SetAttribute("EndTime", Format(m_PeriodeEndTime, "HH:mm:ss"))
             pEle.SetAttribute("RerunTime", m_PeriodeRerunTime.ToString)
             pEle.SetAttribute("MailMethode", m_PeriodeMailMethode)
             pEle.SetAttribute("SwitchInterface", m_PeriodeSwitchInterface)
@@ -568,34 +568,34 @@ Public Class AppSettingsCollection
         Dim strStatusPortBasic As String
         ' The first child node is taken as the root element, which Save writes as "Settings". Its
         ' children are read only when the name matches.
-        Dim setArray As Xml.XmlElement = CType(CType(doc, Xml.XmlNode).FirstChild, Xml.XmlElement)
-        m_TraceFileLocationBasic = setArray.GetAttribute("TraceFileLocationBasic")
-        strStatusPortBasic = setArray.GetAttribute("StatusPortBasic")
+        Dim settingsElement As Xml.XmlElement = CType(doc.FirstChild, Xml.XmlElement)
+        m_TraceFileLocationBasic = settingsElement.GetAttribute("TraceFileLocationBasic")
+        strStatusPortBasic = settingsElement.GetAttribute("StatusPortBasic")
         ' A missing attribute keeps the -1 default, which Save treats as "not set".
         If Not String.IsNullOrEmpty(strStatusPortBasic) Then
             m_StatusPortBasic = Integer.Parse(strStatusPortBasic)
         End If
-        strAutoStartService = setArray.GetAttribute("AutoStartService")
+        strAutoStartService = settingsElement.GetAttribute("AutoStartService")
         ' These three flags are always written by Save and have no empty check here, so a file
         ' without them makes the constructor throw.
         m_AutoStartService = Boolean.Parse(strAutoStartService)
-        strAutoStartCheckConfig = setArray.GetAttribute("AutoStartCheckConfig")
+        strAutoStartCheckConfig = settingsElement.GetAttribute("AutoStartCheckConfig")
         m_AutoStartCheckConfig = Boolean.Parse(strAutoStartCheckConfig)
-        strAutoLogUpdate = setArray.GetAttribute("AutoLogUpdate")
+        strAutoLogUpdate = settingsElement.GetAttribute("AutoLogUpdate")
         m_AutoLogUpdate = Boolean.Parse(strAutoLogUpdate)
-        strAutoLogUpdateTimer = setArray.GetAttribute("AutoLogUpdateTimer")
+        strAutoLogUpdateTimer = settingsElement.GetAttribute("AutoLogUpdateTimer")
         If Not String.IsNullOrEmpty(strAutoLogUpdateTimer) Then
             m_AutoLogUpdateTimer = Integer.Parse(strAutoLogUpdateTimer)
         End If
-        If setArray.Name = "Settings" Then
-            For Each ele As Xml.XmlElement In CType(setArray, Xml.XmlNode).ChildNodes
+        If settingsElement.Name = "Settings" Then
+            For Each ele As Xml.XmlElement In settingsElement.ChildNodes
                 Dim c As New AppSettings
                 c.Load(ele)
                 ' Mailbox names act as keys. A duplicate name makes Add throw, and the exception
                 ' leaves the constructor.
                 m_AppSettings.Add(c.MailboxName, c)
                 Try
-                    For Each elePeriode As Xml.XmlElement In CType(ele, Xml.XmlNode).ChildNodes
+                    For Each elePeriode As Xml.XmlElement In ele.ChildNodes
                         Dim cPeriode As New AppSettingsTimePeriode
                         cPeriode.Load(elePeriode)
                         ' Load does not read the mailbox name, so it is set here. Save relies on
@@ -618,26 +618,26 @@ Public Class AppSettingsCollection
         ' are periods whose mailbox name matches no mailbox.
         If IO.File.Exists(fileName) Then IO.File.Delete(fileName)
         Dim doc As New Xml.XmlDocument
-        Dim setArray As Xml.XmlElement = doc.CreateElement("Settings")
+        Dim settingsElement As Xml.XmlElement = doc.CreateElement("Settings")
         ' Left out when empty. GetAttribute then returns "" on reload, so DoTracing stays false.
         If Not String.IsNullOrEmpty(m_TraceFileLocationBasic) Then
-            setArray.SetAttribute("TraceFileLocationBasic", m_TraceFileLocationBasic)
+            settingsElement.SetAttribute("TraceFileLocationBasic", m_TraceFileLocationBasic)
         End If
         ' -1 means not set and is left out of the file, so a reload keeps -1.
         If m_StatusPortBasic <> -1 Then
-            setArray.SetAttribute("StatusPortBasic", m_StatusPortBasic.ToString)
+            settingsElement.SetAttribute("StatusPortBasic", m_StatusPortBasic.ToString)
         End If
-        setArray.SetAttribute("AutoStartService", m_AutoStartService.ToString)
-        setArray.SetAttribute("AutoStartCheckConfig", m_AutoStartCheckConfig.ToString)
-        setArray.SetAttribute("AutoLogUpdate", m_AutoLogUpdate.ToString)
+        settingsElement.SetAttribute("AutoStartService", m_AutoStartService.ToString)
+        settingsElement.SetAttribute("AutoStartCheckConfig", m_AutoStartCheckConfig.ToString)
+        settingsElement.SetAttribute("AutoLogUpdate", m_AutoLogUpdate.ToString)
         ' A timer of zero or below is replaced by 5, both in the file and in memory.
         If m_AutoLogUpdateTimer > 0 Then
-            setArray.SetAttribute("AutoLogUpdateTimer", m_AutoLogUpdateTimer.ToString)
+            settingsElement.SetAttribute("AutoLogUpdateTimer", m_AutoLogUpdateTimer.ToString)
         Else
-            setArray.SetAttribute("AutoLogUpdateTimer", "5")
+            settingsElement.SetAttribute("AutoLogUpdateTimer", "5")
             m_AutoLogUpdateTimer = 5
         End If
-        doc.AppendChild(setArray)
+        doc.AppendChild(settingsElement)
         For Each c As AppSettings In Me.m_AppSettings.Values
             Dim ele As Xml.XmlElement = doc.CreateElement("AppSettings")
             c.Save(ele)
@@ -650,7 +650,7 @@ Public Class AppSettingsCollection
                     ele.AppendChild(eleStart)
                 End If
             Next
-            setArray.AppendChild(ele)
+            settingsElement.AppendChild(ele)
         Next
         doc.Save(fileName)
     End Sub
@@ -663,7 +663,7 @@ Public Class CantContinueException
     Inherits Exception
     Public Sub New(ByVal pMessage As String, Optional ByVal pDetail As String = "")
         MyBase.New(pMessage)
-        Trace.WriteLine(("Can't continue: " & pMessage & ControlChars.CrLf & pDetail))
+        Trace.WriteLine("Can't continue: " & pMessage & ControlChars.CrLf & pDetail)
 
     End Sub
 End Class
