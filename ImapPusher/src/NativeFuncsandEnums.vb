@@ -59,11 +59,7 @@ Public Class ConnectionsEnumerator
     ''' </summary>
     Public Shared Function GetAvailableConnections() As List(Of String)
         Dim listofConnections As New List(Of String)
-        Dim retVal As Boolean = False
-
-        retVal = EnsureConnMgrReady()
-
-        If (retVal) Then
+        If (EnsureConnMgrReady()) Then
             Dim index As Integer = 0
             Do While (1 = 1)
                 ' A fresh buffer each pass, so no earlier name carries over.

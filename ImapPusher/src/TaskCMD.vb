@@ -28,7 +28,7 @@ Public Class TaskCMD  'Support Only via OPENNETCF
 
             Dim myExe As String
 
-            myExe = (processItems(loopcount).ExeFile)
+            myExe = processItems(loopcount).ExeFile
 
             ' Compares the whole file name, and every match is killed.
             If myExe = killtaskname Then
@@ -67,12 +67,12 @@ ErrorHandler:
 
             Dim myExe As String
 
-            myExe = (processItems(loopcount).ExeFile)
+            myExe = processItems(loopcount).ExeFile
 
             ' Only logs matches and never changes the process.
             If myExe = searchtaskname Then
 
-                System.Diagnostics.Trace.Write("Found Application: " & processItems(loopcount).ExeFile.ToString & " / with ProcessID: " & processItems(loopcount).ProcessID.ToString & " / with Threads: " & processItems(loopcount).ThreadCount.ToString & " / on BaseAddress: " & processItems(loopcount).BaseAddress.ToString)
+                System.Diagnostics.Trace.Write("Found Application: " & processItems(loopcount).ExeFile & " / with ProcessID: " & processItems(loopcount).ProcessID.ToString & " / with Threads: " & processItems(loopcount).ThreadCount.ToString & " / on BaseAddress: " & processItems(loopcount).BaseAddress.ToString)
 
                 foundtasks += 1
             End If
