@@ -56,7 +56,7 @@ Partial Public Class MailHandler
             Do While m_AutoLogUpdate
                 Dim i As Int32 = 0
                 If gotnewitem Then
-                    Dim ols As New StringBuilder
+                    Dim logText As New StringBuilder
                     Try
                         ' The flag is cleared and the queue copied under the writers' lock, so an
                         ' item added after the copy sets it again and causes another pass.
@@ -64,7 +64,7 @@ Partial Public Class MailHandler
                             gotnewitem = False
                             For Each itm As String In m_Log
                                 i += itm.Length + Environment.NewLine.Length
-                                ols.AppendLine(itm)
+                                logText.AppendLine(itm)
                             Next
                         End SyncLock
 
@@ -73,9 +73,9 @@ Partial Public Class MailHandler
                     Try
                         ' Replaces the whole text box content on each pass; the 3000-entry cap in
                         ' AddLog keeps the text bounded.
-                        AddText(ols.ToString())
+                        AddText(logText.ToString())
                         SelectionEnd(i)
-                        ScrollBotton()
+                        ScrollBottom()
                     Catch ex As Exception
                     End Try
                 End If
@@ -93,12 +93,12 @@ Partial Public Class MailHandler
     ''' Called from the log thread; Invoke moves the call to the UI thread and waits for it. The
     ''' return value is always the Integer default of 0.
     ''' </summary>
-    Private Function AddText(ByVal [Text] As String) As Int32
+    Private Function AddText(ByVal pText As String) As Int32
         If Me.tbLog.InvokeRequired Then
             Dim delg_a_text As New DelgAddText(AddressOf AddText)
-            Me.Invoke(delg_a_text, New Object() {[Text]})
+            Me.Invoke(delg_a_text, New Object() {pText})
         Else
-            tbLog.Text = [Text]
+            tbLog.Text = pText
         End If
     End Function
 
@@ -111,9 +111,9 @@ Partial Public Class MailHandler
         End If
     End Function
 
-    Private Function ScrollBotton() As Int32
+    Private Function ScrollBottom() As Int32
         If Me.tbLog.InvokeRequired Then
-            Dim delg_scrolltocaret As New DelgScrollToCaret(AddressOf ScrollBotton)
+            Dim delg_scrolltocaret As New DelgScrollToCaret(AddressOf ScrollBottom)
             Me.Invoke(delg_scrolltocaret)
         Else
             tbLog.ScrollToCaret()
@@ -121,9 +121,7 @@ Partial Public Class MailHandler
     End Function
 
     Public Function GetAvailableDestinations() As List(Of String)
-        Dim availables As List(Of String)
-        availables = ImapPusher.ConnectionsEnumerator.GetAvailableConnections()
-        Return availables
+        Return ImapPusher.ConnectionsEnumerator.GetAvailableConnections()
     End Function
 
     ''' <summary>
@@ -410,12 +408,12 @@ Partial Public Class MailHandler
             ' them running and starts nothing.
             If runs > 0 Then
                 'There is already ImapPusher in RAM 
-                Dim retvalx As MsgBoxResult
-                retvalx = MsgBox("Service *" & ServicePrg & "* seems to be running " & runs & " times." & vbLf & _
-                                 "I will kill all running services." & vbLf & _
-                                 "Do you like this ?", MsgBoxStyle.YesNo, "MailHandler-Service")
+                Dim answer As MsgBoxResult
+                answer = MsgBox("Service *" & ServicePrg & "* seems to be running " & runs & " times." & vbLf & _
+                                "I will kill all running services." & vbLf & _
+                                "Do you like this ?", MsgBoxStyle.YesNo, "MailHandler-Service")
 
-                Select Case retvalx
+                Select Case answer
                     Case MsgBoxResult.Yes
                         Dim killed As Int32
                         killed = ImapPusher.TaskCMD.KillTask(ServicePrg)
@@ -439,7 +437,7 @@ Partial Public Class MailHandler
                 ' The path is quoted so folders containing spaces work; m_Id waits for the
                 ' service's own PID statement, which is then logged.
                 m_Id = -1
-                Shell(Chr(34) & fileexe & Chr(34), AppWinStyle.Hide)
+                Shell(ControlChars.Quote & fileexe & ControlChars.Quote, AppWinStyle.Hide)
                 Me.Focus()
                 AddLog("Service *" & ServicePrg & "* successfully started.")
                 ' The service needs a moment to open its status port.
@@ -634,7 +632,7 @@ OnError:
         all.StatusPortBasic = nudPort.Value
         all.Save()
     End Sub
-    Private Sub m_ServerThread_Error(ByVal pMailbox As String, ByVal pInfo As String) Handles m_ClientThread.Error
+    Private Sub m_ClientThread_Error(ByVal pMailbox As String, ByVal pInfo As String) Handles m_ClientThread.Error
         SyncLock m_Lock
             ' A mailbox gets a StatusInfo entry the first time it reports anything; m_Status is
             ' guarded by m_Lock.
@@ -644,7 +642,7 @@ OnError:
             m_Status.Item(pMailbox).AddError(pInfo)
         End SyncLock
     End Sub
-    Private Sub m_ServerThread_Health(ByVal pMailbox As String, ByVal pInfo As String) Handles m_ClientThread.Health
+    Private Sub m_ClientThread_Health(ByVal pMailbox As String, ByVal pInfo As String) Handles m_ClientThread.Health
         SyncLock m_Lock
             If Not m_Status.ContainsKey(pMailbox) Then
                 m_Status.Add(pMailbox, New StatusInfo)
@@ -652,7 +650,7 @@ OnError:
             m_Status.Item(pMailbox).AddHealthy()
         End SyncLock
     End Sub
-    Private Sub m_ServerThread_Log(ByVal pInfo As String) Handles m_ClientThread.Log
+    Private Sub m_ClientThread_Log(ByVal pInfo As String) Handles m_ClientThread.Log
         SyncLock m_Lock
             AddLog(pInfo)
         End SyncLock
@@ -661,7 +659,7 @@ OnError:
     ''' "PID changed" is logged only while m_Id is still -1, as btnStart leaves it, until the
     ''' first PID statement sets it.
     ''' </summary>
-    Private Sub m_ServerThread_PID(ByVal pValue As Integer) Handles m_ClientThread.PID
+    Private Sub m_ClientThread_PID(ByVal pValue As Integer) Handles m_ClientThread.PID
         SyncLock m_Lock
             If m_Id = -1 Then
                 AddLog("PID changed to " & pValue)
@@ -671,18 +669,18 @@ OnError:
     End Sub
 
     Private Sub btnLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLog.Click
-        Dim ScreenHight As Int32
+        Dim ScreenHeight As Int32
         Dim ScreenWidth As Int32
         With Screen.PrimaryScreen.Bounds
-            ScreenWidth = CInt(.Width)
-            ScreenHight = CInt(.Height)
+            ScreenWidth = .Width
+            ScreenHeight = .Height
         End With
         Dim factw As Single
         Dim facth As Single
         ' The layout scales from a 240x320 reference screen. For a 480x640 screen both factors are
         ' 2, so the log sits at (16, 144) and the minimised size is 448x166.
         factw = CSng(ScreenWidth / 240)
-        facth = CSng(ScreenHight / 320)
+        facth = CSng(ScreenHeight / 320)
 
         tbLog.Location = New Drawing.Point(CInt(8 * factw), CInt(72 * factw))
 
@@ -707,7 +705,7 @@ OnError:
     ''' The handler also runs when Load sets the checkbox from the saved setting, and that is how
     ''' the log thread starts at launch.
     ''' </summary>
-    Private Sub chktbLogUpdate_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chktbLogUpdate.CheckedChanged
+    Private Sub chktbLogUpdate_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chktbLogUpdate.CheckedChanged
         Dim all As New ImapPusher.AppSettingsCollection
         m_AutoLogUpdate = chktbLogUpdate.Checked
         all.AutoLogUpdate = chktbLogUpdate.Checked
@@ -848,8 +846,7 @@ OnError:
             ' in pLine; the +2 skips the CR and LF. For example "LOG@S@hi" CRLF "PID@S@7" yields
             ' the statement "LOG@S@hi" and leaves "PID@S@7" for a later read.
             Dim statement As String = pLine.Substring(0, pLine.IndexOf(vbNewLine))
-            Dim line As String = pLine.Substring(pLine.IndexOf(vbNewLine) + 2)
-            pLine = line
+            pLine = pLine.Substring(pLine.IndexOf(vbNewLine) + 2)
 
             ProcessStatement(statement)
         End Sub
@@ -926,7 +923,7 @@ OnError:
         End Sub
     End Class
 
-    Public Delegate Function DelgAddText(ByVal [Text] As String) As Integer
+    Public Delegate Function DelgAddText(ByVal pText As String) As Integer
     Public Delegate Sub DelgScrollToCaret()
     Public Delegate Sub DelgSelectionStart(ByVal Cnt As Integer)
 End Class

@@ -156,7 +156,7 @@ Public Class Settings
         End If
         iPosFocus = lstTimePeriode.FocusedItem.Index
         If e.Button = Windows.Forms.MouseButtons.Right Then
-            MsgBox("Mousepressing: RIGHT -" & sender.ToString & "- You are in Line " & CType((iPosFocus + 1), String))
+            MsgBox("Mousepressing: RIGHT -" & sender.ToString & "- You are in Line " & (iPosFocus + 1))
         End If
 
     End Sub
