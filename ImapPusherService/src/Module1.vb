@@ -15,8 +15,8 @@ Module Module1
 
         If settingsCollection.DoTracing Then
 
-            Dim ttwtl As New TimeTextWriterTraceListener(settingsCollection.TraceFileLocationBasic)
-            Trace.Listeners.Add(ttwtl)
+            Dim traceListener As New TimeTextWriterTraceListener(settingsCollection.TraceFileLocationBasic)
+            Trace.Listeners.Add(traceListener)
             ' AutoFlush writes each trace line to the file immediately.
             Trace.AutoFlush = True
             ' The listener sends lines on through ServerManager, which traces under its own lock,
@@ -182,9 +182,6 @@ Module Module1
             Else
                 Trace.WriteLine(Me.MailboxName & ":Connection Manager not ready.")
             End If
-
-            Dim lastsynced As DateTime = DateTime.Now
-            Dim veryshortts As New TimeSpan(0, 0, 5)
 
             ' This loop has no exit, so each mailbox thread runs for the lifetime of the process.
             Do
@@ -426,8 +423,8 @@ Module Module1
         Private m_LastSentPID As DateTime = DateTime.MinValue
         Private m_Lock As Object = New Object
 
-        Sub New(ByVal pParam As String)
-            MyBase.New(pParam)
+        Sub New(ByVal pFileName As String)
+            MyBase.New(pFileName)
             ' Trace takes no lock around this listener, so the file's writer locks each call.
             If Writer IsNot Nothing Then Writer = IO.TextWriter.Synchronized(Writer)
         End Sub
