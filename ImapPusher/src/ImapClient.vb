@@ -380,7 +380,7 @@ Public Class ImapClient
                 System.Diagnostics.Trace.Write("Error on disconnectiong client from service. " + pError.ToString())
             End If
         Catch ex As Exception
-            System.Diagnostics.Trace.Write("Disconnect Exception: " + ex.Message.ToString)
+            System.Diagnostics.Trace.Write("Disconnect Exception: " + ex.Message)
         End Try
     End Sub
 
